@@ -6,32 +6,6 @@ Imports Autodesk.Revit.UI
 Partial Public Class HealthCheckWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents TxtScore As TextBlock
-    Friend WithEvents TxtRecommendation As TextBlock
-    Friend WithEvents ValWarningsHero As TextBlock
-    Friend WithEvents ValCad As TextBlock
-    Friend WithEvents ValInPlace As TextBlock
-    Friend WithEvents ValWarnings As TextBlock
-    Friend WithEvents ValUnused As TextBlock
-    Friend WithEvents ValNoTemplate As TextBlock
-    Friend WithEvents ValNaming As TextBlock
-    Friend WithEvents ValDuplicates As TextBlock
-    Friend WithEvents ValFakeDims As TextBlock
-    Friend WithEvents CmbCategories As ComboBox
-    Friend WithEvents GridData As DataGrid
-    Friend WithEvents ChkRealTime As Primitives.ToggleButton
-    Friend WithEvents CmbSourceA As ComboBox
-    Friend WithEvents ListCatA As ListBox
-    Friend WithEvents CmbSourceB As ComboBox
-    Friend WithEvents ListCatB As ListBox
-    Friend WithEvents TxtTestName As TextBox
-    Friend WithEvents CmbClashType As ComboBox
-    Friend WithEvents TxtTolerance As TextBox
-    Friend WithEvents TabClashResults As TabItem
-    Friend WithEvents TxtStatusSummary As TextBlock
-    Friend WithEvents ListResults As ListBox
-    Friend WithEvents TxtSmartSuggestion As TextBlock
-    Friend WithEvents RtbDebugLog As RichTextBox
 
 #Region "Logging Helper"
     ''' <summary>

@@ -10,10 +10,6 @@ Imports System.Windows.Threading
 Partial Public Class HealthCheckWindow
     Inherits System.Windows.Window
 
-    Friend WithEvents TabClashSubMenu As System.Windows.Controls.TabControl
-    Friend WithEvents TabManualSetup As System.Windows.Controls.TabItem
-    Friend WithEvents TxtClashDescription As System.Windows.Controls.TextBlock
-    Friend WithEvents ImgClashPreview As System.Windows.Controls.Image
 
     Private Sub ListResults_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
         If ListResults.SelectedItem Is Nothing Then Return

@@ -14,37 +14,6 @@ Imports RenraLia.ClashDetective
 Partial Public Class HealthCheckWindow
     Inherits Window
 
-    Friend WithEvents NotificationLayer As Canvas
-    Friend WithEvents ToastContainer As StackPanel
-    Friend WithEvents PanelLicenseInfo As StackPanel
-    Friend WithEvents LblPlanInfo As TextBlock
-    Friend WithEvents LblUsageInfo As TextBlock
-    Friend WithEvents LblExpiryInfo As TextBlock
-    Friend WithEvents TxtCurrentDate As TextBlock
-    Friend WithEvents BtnRun As Button
-    Friend WithEvents BtnExportSummary As Button
-    Friend WithEvents TabAudit As TabItem
-    Friend WithEvents BtnExportDetail As Button
-    Friend WithEvents BtnShow As Button
-    Friend WithEvents TabClashManager As TabItem
-    Friend WithEvents TabSmartScan As TabItem
-    Friend WithEvents GridSmartSelector As Controls.Grid
-    Friend WithEvents GridManualSetup As Controls.Grid
-    Friend WithEvents GridClashResults As Controls.Grid
-    Friend WithEvents BtnLaunchHub As Button
-    Friend WithEvents BtnExportCsv As Button
-    Friend WithEvents BtnExportJson As Button
-    Friend WithEvents BtnExportReport As Button
-    Friend WithEvents BtnQuickFix As Button
-    Friend WithEvents TxtNoImage As TextBlock
-    Friend WithEvents BtnShowElementA As Button
-    Friend WithEvents BtnShowElementB As Button
-    Friend WithEvents BtnIsolateClash As Button
-    Friend WithEvents TabLogs As TabItem
-    Friend WithEvents TxtLoggedInUser As TextBlock
-    Friend WithEvents BtnLogout As Button
-    Friend WithEvents CmbProjects As ComboBox
-    Friend WithEvents TxtProjectCode As TextBox
 
 #Region "Export Functionality"
     Private Sub BtnExportJson_Click(sender As Object, e As RoutedEventArgs)

@@ -15,11 +15,6 @@ Partial Public Class HealthCheckWindow
     Inherits System.Windows.Window
 
     ' ─── UI Controls ──────────────────────────────────────────────────────────
-    Private _contentLoaded As Boolean
-    Friend WithEvents BtnSync As System.Windows.Controls.Button
-    Friend WithEvents TxtLastSync As System.Windows.Controls.TextBlock
-    Friend WithEvents PanelSeatInfo As System.Windows.Controls.StackPanel
-    Friend WithEvents ItemsSeats As System.Windows.Controls.ItemsControl
 
     ' ─── Audit Grid Rows ──────────────────────────────────────────────────────
     Public Class AuditGridItem

@@ -19,5 +19,5 @@ Public Class UserSession
     ''' <summary>
     ''' A new session starts with an empty list rather than Nothing.
     ''' </summary>
-    Public Property CachedProjects As New List(Of ProjectCacheItem)()
+    Public Property CachedProjects As New List(Of AuthManager.ProjectCacheItem)()
 End Class

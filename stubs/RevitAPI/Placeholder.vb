@@ -1,0 +1,4 @@
+Namespace Autodesk.Revit.DB
+Public Class Element
+End Class
+End Namespace

@@ -1,0 +1,4 @@
+Namespace Autodesk.Revit.UI
+Public Class UIApplication
+End Class
+End Namespace
