@@ -5,8 +5,9 @@ Imports Newtonsoft.Json.Linq
 
 Public Class ApiClient
     Private Shared ReadOnly client As New HttpClient()
-    Private BaseUrl As String = "https://api.example/api/data.php?action="
-    Private ReadOnly ErrorReportUrl As String = "https://api.example/api/data.php?action=report_error"
+    ' RENRALIA_API, when set, replaces the fixed root, e.g. "http://127.0.0.1:8765/api/".
+    Private BaseUrl As String = If(Environment.GetEnvironmentVariable("RENRALIA_API"), "https://api.example/api/") & "data.php?action="
+    Private ReadOnly ErrorReportUrl As String = If(Environment.GetEnvironmentVariable("RENRALIA_API"), "https://api.example/api/") & "data.php?action=report_error"
 
     ''' <summary>
     ''' The HttpClient is shared by every ApiClient instance, so this five-minute timeout covers
@@ -275,7 +276,7 @@ Public Class ApiClient
 
 
     ''' <summary>
-    ''' Error reports always go to the fixed ErrorReportUrl, not to anything built from BaseUrl.
+    ''' Error reports always go to ErrorReportUrl, not to anything built from BaseUrl.
     ''' Null text arguments are sent as empty strings.
     ''' </summary>
     Public Async Function ReportError(message As String, url As String, line As Integer, col As Integer, stack As String, Optional logFilePath As String = Nothing) As Task(Of Boolean)
@@ -329,7 +330,7 @@ Public Class ApiClient
 
     ' --- Private Transport Methods ---
 
-    Private Async Function PostAsync(action As String, data As Object) As Task(Of JObject)
+    Friend Async Function PostAsync(action As String, data As Object) As Task(Of JObject)
         ' This method never throws. Every failure comes back as a JObject with success False and
         ' an error text, so callers only need to check "success".
         Try

@@ -24,23 +24,6 @@ Partial Public Class HealthCheckWindow
         Public Property RefId As ElementId
     End Class
 
-    ' ─── API Projects ─────────────────────────────────────────────────────────
-    Public Class ProjectData
-        Public Property Name As String
-        Public Property Id As String
-        Public Property Code As String
-        ''' <summary>
-        ''' Used to match workshared documents to a backend project when the audit summary is sent.
-        ''' </summary>
-        Public Property SecretCode As String
-
-        ''' <summary>
-        ''' Display text for the project list, e.g. Name "Tower" and Code "T01" give "Tower (T01)".
-        ''' </summary>
-        Public Overrides Function ToString() As String
-            Return Name & " (" & Code & ")"
-        End Function
-    End Class
 
     ' ─── Window Load ──────────────────────────────────────────────────────────
     ''' <summary>
@@ -146,10 +129,10 @@ Partial Public Class HealthCheckWindow
                          Await AuthService.SendQcSummary(
                         _auditReport.Score,
                         _auditReport.Warnings.Count,
-                        _auditReport.Fails.Count,
+                        _auditReport.NamingViolations.Count,
                         _auditReport.ImportedCAD.Count,
-                        _auditReport.InPlacePopulation.Count,
-                        _auditReport.Unused.Count,
+                        _auditReport.InPlaceFamilies.Count,
+                        _auditReport.UnusedViews.Count,
                             firm,
                         ,
                         softVer

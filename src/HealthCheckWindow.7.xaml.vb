@@ -43,6 +43,7 @@ Partial Public Class HealthCheckWindow
             ShowNotification("Access Denied", "Project secret code is incorrect.", "error")
             Return
         End If
+        _currentProjectSecretCode = projectCode
 
         ' This check is reached only after the local selection and code checks pass. These early
         ' returns happen before the button is disabled, so there is nothing to restore.

@@ -81,6 +81,8 @@ Partial Public Class HealthCheckWindow
             Next
         End If
 
+        AuthService.ProjectsApi = projectList
+
         Dim cmbProj = TryCast(FindName("CmbProjects"), System.Windows.Controls.ComboBox)
         If cmbProj IsNot Nothing Then
             cmbProj.ItemsSource = projectList

@@ -21,6 +21,8 @@ Partial Public Class HealthCheckWindow
     Private _doc As Document
     Private _auditReport As AuditReport
     Private _categoryMap As Dictionary(Of String, String)
+    ' Secret code of the backend project the user works in, known once a sync is granted for it.
+    Private _currentProjectSecretCode As String
 
     ' --- CLASH TEST STATE ---
     Private _currentTest As ClashTest

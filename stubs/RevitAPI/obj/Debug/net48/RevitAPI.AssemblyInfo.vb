@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("RevitAPI"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+8219bce51c110cdeb32b2adde0e985eb9a7c35b4"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+0de0b24f109e17a8b4d9e9389a457beb765360d1"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("RevitAPI"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("RevitAPI"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 

@@ -1,4 +1,0 @@
-Namespace Autodesk.Revit.DB
-Public Class Element
-End Class
-End Namespace

@@ -1,4 +1,0 @@
-Namespace Autodesk.Revit.UI
-Public Class UIApplication
-End Class
-End Namespace
