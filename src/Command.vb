@@ -32,6 +32,7 @@ Public Class Command
 
             ' Step 2: Security & License Verification
             Task.Run(Sub() SecurityTracker.PerformSecurityCheck())
+            LicenseManager.CheckLicense(commandData.Application.Application)
 
             ' ================================================
             ' Log that the user opened the plugin
