@@ -10,10 +10,7 @@ Public Module Support
     ''' <summary>The API stand-in on a free loopback port, with RENRALIA_API pointed at it.</summary>
     Public Function Api() As ApiServer.Server
         If _server Is Nothing Then
-            Dim probe As New TcpListener(IPAddress.Loopback, 0)
-            probe.Start()
-            Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-            probe.Stop()
+            Dim port = FreePort()
             Dim accounts = Path.GetTempFileName()
             File.WriteAllLines(accounts, {
                 "free@test.example,pw,Free User,admin",
@@ -27,6 +24,14 @@ Public Module Support
         Return _server
     End Function
 
+    Public Function FreePort() As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Return port
+    End Function
+
     ''' <summary>The folder ApplicationData points at, which the run's HOME makes a temporary one.</summary>
     Public ReadOnly Property AppData As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "RenraLia")
 
@@ -34,7 +39,7 @@ Public Module Support
     Public Function SignIn(email As String) As RenraLia.ApiClient
         Api()
         Dim client As New RenraLia.ApiClient()
-        Assert.True(client.Login(email, "pw", "hw-" & email, True).Result)
+        Assert.True(client.Login(email, "pw", RenraLia.AuthManager.GetHardwareID(), True).Result)
         RenraLia.AuthManager.Login(email, client.AuthToken, client.UserId, client.UserRole, client.UserName, True, client.UserPlan, client.UserStatus, client.UserExpiry, "pw", client.PlanConfig.ToString(), client.UserStartDate)
         Return client
     End Function
