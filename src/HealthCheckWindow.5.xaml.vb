@@ -61,7 +61,7 @@ Partial Public Class HealthCheckWindow
     ''' <summary>
     ''' Runs the Full Audit of the model. Now with Tier Gating.
     ''' </summary>
-    Private Async Sub BtnRun_Click(sender As Object, e As RoutedEventArgs) Handles BtnRun.Click
+    Private Async Sub BtnRun_Click(sender As Object, e As RoutedEventArgs)
         ' The gate runs before any UI change, so a refused run leaves the button label and tabs as
         ' they were.
         If Not Await IsAllowed("audit") Then Exit Sub
