@@ -199,6 +199,8 @@ Partial Public Class HealthCheckWindow
                 While Not _isolationHandler.IsolationCompleted AndAlso DateTime.Now < timeout
                     Await Task.Delay(500)
                 End While
+                ' Back to isolation, or the next clash picked in the window or side panel would export again.
+                _isolationHandler.Mode = ClashIsolationHandler.HandlerMode.IsolateClash
 
                 ' 3. Upload Model
                 If _isolationHandler.ExportSuccess AndAlso File.Exists(fbxPath) Then
