@@ -212,9 +212,6 @@ Partial Public Class HealthCheckWindow
 
         ListCatA.ItemsSource = sortedCats
         ListCatB.ItemsSource = sortedCats
-
-        ListCatA.DisplayMemberPath = "Name"
-        ListCatB.DisplayMemberPath = "Name"
     End Sub
 
 End Class

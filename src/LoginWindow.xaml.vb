@@ -109,15 +109,10 @@ Public Class LoginWindow
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Leaving busy state blanks TxtStatus. Text written before a SetBusy(False, ...) call does not
-    ''' stay visible.
-    ''' </summary>
     Private Sub SetBusy(busy As Boolean, buttonText As String)
         BtnLogin.Content = buttonText
         BtnLogin.IsEnabled = Not busy
         BtnRegister.IsEnabled = Not busy
-        If Not busy Then TxtStatus.Text = ""
     End Sub
 
 End Class
