@@ -6,8 +6,9 @@ Imports Newtonsoft.Json.Linq
 Public Class ApiClient
     Private Shared ReadOnly client As New HttpClient()
     ' RENRALIA_API, when set, replaces the fixed root, e.g. "http://127.0.0.1:8765/api/".
-    Private BaseUrl As String = If(Environment.GetEnvironmentVariable("RENRALIA_API"), "https://api.example/api/") & "data.php?action="
-    Private ReadOnly ErrorReportUrl As String = If(Environment.GetEnvironmentVariable("RENRALIA_API"), "https://api.example/api/") & "data.php?action=report_error"
+    Private ReadOnly ApiRoot As String = If(Environment.GetEnvironmentVariable("RENRALIA_API"), "https://api.example/api/")
+    Private BaseUrl As String = ApiRoot & "data.php?action="
+    Private ReadOnly ErrorReportUrl As String = ApiRoot & "data.php?action=report_error"
 
     ''' <summary>
     ''' The HttpClient is shared by every ApiClient instance, so this five-minute timeout covers
