@@ -178,11 +178,11 @@ Public Class ClashIsolationHandler
                     End If
                 End If
 
+                ' Flush transaction updates to the view; Regenerate needs the open transaction
+                TargetDocument.Regenerate()
                 t.Commit()
             End Using
 
-            ' Flush transaction updates to the view
-            TargetDocument.Regenerate()
             uidoc.RefreshActiveView()
         End If
 

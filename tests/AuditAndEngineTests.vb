@@ -55,6 +55,9 @@ Public Class AuditAndEngineTests
         Assert.Equal(wall.Id, result.ElementB_Id)
         Assert.Equal("Clash-1", result.Name)
         Assert.Equal(OverlapMm(1 * 0.5 * 1), result.Distance, 6)
+        ' With nothing chosen for B the test finds nothing.
+        test.SelectionB.CategoryIds.Clear()
+        Assert.Empty(New ClashEngine(doc).RunTest(test))
     End Sub
 
     <Fact>

@@ -23,6 +23,8 @@ Public Class ClashEngine
 
         Dim groupA = GetElements(test.SelectionA)
         Dim groupB = GetElements(test.SelectionB)
+        ' An empty group B yields nothing; the collector over its ids refuses an empty set.
+        If groupB.Count = 0 Then Return results
 
         If test.Type = ClashType.Hard Then
             ' Iterate Clash

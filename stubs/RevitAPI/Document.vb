@@ -16,6 +16,7 @@ Namespace Autodesk.Revit.DB
         Public Property ActiveView As View
         ''' <summary>The ids selected in the user interface, held here so every UIDocument sees them.</summary>
         Public Property SelectedIds As New List(Of ElementId)
+        Friend OpenTransactions As Integer
 
         Public Sub New()
             ProjectInformation = Add(New ProjectInfo())
@@ -46,7 +47,9 @@ Namespace Autodesk.Revit.DB
             Return Warnings
         End Function
 
+        ''' <summary>As in Revit, regenerating outside an open transaction is refused.</summary>
         Public Sub Regenerate()
+            If OpenTransactions = 0 Then Throw New InvalidOperationException("The document cannot be modified outside a transaction.")
         End Sub
 
         ''' <summary>Writes a placeholder FBX file named after the views; the renderer is not rebuilt.</summary>
@@ -88,15 +91,20 @@ Namespace Autodesk.Revit.DB
 
         Public Sub Start()
             _snapshot = _doc.Snapshot()
+            _doc.OpenTransactions += 1
         End Sub
 
         Public Sub Commit()
+            If _snapshot IsNot Nothing Then _doc.OpenTransactions -= 1
             _snapshot = Nothing
         End Sub
 
         ''' <summary>Puts back the elements and view settings as they were at Start.</summary>
         Public Sub RollBack()
-            If _snapshot IsNot Nothing Then _doc.Restore(_snapshot)
+            If _snapshot IsNot Nothing Then
+                _doc.Restore(_snapshot)
+                _doc.OpenTransactions -= 1
+            End If
             _snapshot = Nothing
         End Sub
 
@@ -114,7 +122,9 @@ Namespace Autodesk.Revit.DB
             _items = doc.AllElements().ToList()
         End Sub
 
+        ''' <summary>As in Revit, an empty id collection is refused.</summary>
         Public Sub New(doc As Document, ids As ICollection(Of ElementId))
+            If ids.Count = 0 Then Throw New ArgumentException("The input element id collection is empty.", NameOf(ids))
             _items = doc.AllElements().Where(Function(e) ids.Contains(e.Id)).ToList()
         End Sub
 
