@@ -124,7 +124,7 @@ Public Class AuthManager
             .CurrentPlan = plan,
             .UserStatus = status,
             .PlanConfig = planConfig,
-            .EncryptedPassword = password
+            .EncryptedPassword = If(rememberMe, password, Nothing)
         }
         
         If Not String.IsNullOrEmpty(token) Then
@@ -184,6 +184,7 @@ Public Class AuthManager
                     _currentUser = JsonConvert.DeserializeObject(Of UserSession)(decrypted)
                     Logger.Log("Session decrypted successfully.")
                 Else
+                    _currentUser = Nothing
                     Logger.Log("Decryption failed for BIN file.")
                 End If
                 ' This covers both failed decryption and JSON that deserializes to Nothing, for

@@ -14,6 +14,10 @@ Public Class SessionTests
         AuthManager.Logout()
         Assert.False(File.Exists(BinFile))
         Assert.False(AuthManager.IsAuthenticated())
+
+        ' Signed in without "remember me", the session keeps no password to sign in again with.
+        AuthManager.Login("pro@test.example", "token", 2, "admin", "Pro", False, password:="pw")
+        Assert.False(AuthManager.TryAutoLogin().Result)
     End Sub
 
     <Theory>
