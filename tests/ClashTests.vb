@@ -89,8 +89,8 @@ Public Class ClashTests
 
     <Fact>
     Public Sub HtmlReportHasACardPerResolvableClashWithItsDiagnosis()
-        Dim doc As New Document()
-        Dim w1 = doc.Add(New Wall("Wall One", New XYZ(0, 0, 0), New XYZ(20, 0, 0), 0.5, 10))
+        Dim doc As New Document() With {.Title = "Hall & <Annex>"}
+        Dim w1 = doc.Add(New Wall("Wall <One>", New XYZ(0, 0, 0), New XYZ(20, 0, 0), 0.5, 10))
         Dim w2 = doc.Add(New Wall("Wall Two", New XYZ(10, -5, 0), New XYZ(10, 5, 0), 0.5, 10))
         Dim beam = Box(doc, "Beam", BuiltInCategory.OST_StructuralFraming, New XYZ(5, 0, 9), New XYZ(1, 1, 1))
         Dim pipe = AddPipe(doc, 3)
@@ -115,6 +115,9 @@ Public Class ClashTests
         Assert.Contains("MEP Clash", html)
         Assert.Contains("<img src='clash_1.png'", html)
         Assert.DoesNotContain("clash_2.png", html)
+        Assert.Contains("Hall &amp; &lt;Annex&gt;", html)
+        Assert.Contains("Wall &lt;One&gt;", html)
+        Assert.DoesNotContain("<One>", html)
     End Sub
 
     <Fact>
