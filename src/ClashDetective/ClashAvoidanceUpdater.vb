@@ -119,9 +119,9 @@ Public Class ClashAvoidanceUpdater
                 preciseCheckFailed = True
             End Try
 
-            ' FALLBACK: If Precise Check returned EMPTY or FAILED, but BBox HAS hits.
+            ' FALLBACK: If Precise Check FAILED, but BBox HAS hits. An empty precise result stands.
             ' This ensures we trust the structural filters (Category/BBox) even if geometry fails.
-            If (hits.Count = 0 OrElse preciseCheckFailed) AndAlso hasBBox Then
+            If preciseCheckFailed AndAlso hasBBox Then
                 ' A new collector is needed because the first already carries the geometry filter.
                 ' In this path every box overlap counts as a hit, even when the geometry does not
                 ' touch.
@@ -197,11 +197,11 @@ Public Class ClashAvoidanceUpdater
                                 Dim atEndA = (d0 < 0.1 OrElse d1 < 0.1)
                                 Dim atEndB = (d2 < 0.1 OrElse d3 < 0.1)
                                 
-                                ' Only a point near an end of both walls passes, as at an
-                                ' L-corner. A T-junction, where one wall ends midway along the
-                                ' other, is flagged.
-                                If Not atEndA OrElse Not atEndB Then
-                                    ' Intersection is in the middle of at least one wall -> It is likely a Perpendicular Clash!
+                                ' A point near an end of either wall passes, as at an L-corner or
+                                ' a T-junction, where one wall ends midway along the other. Only
+                                ' walls crossing midway along both are flagged.
+                                If Not atEndA AndAlso Not atEndB Then
+                                    ' Intersection is in the middle of both walls -> It is likely a Perpendicular Clash!
                                     isClash = True
                                 End If
                             ElseIf setComp = SetComparisonResult.Overlap OrElse setComp = SetComparisonResult.Subset OrElse setComp = SetComparisonResult.Superset OrElse setComp = SetComparisonResult.Equal Then
