@@ -129,6 +129,10 @@ Partial Public Class HealthCheckWindow
                 For Each i In _auditReport.ImportedCAD
                     items.Add(New AuditGridItem With {.Id = i.Id.ToString(), .Name = "Imported CAD", .Context = "Model", .RefId = i.Id})
                 Next
+            Case "in_place"
+                For Each f In _auditReport.InPlaceFamilies
+                    items.Add(New AuditGridItem With {.Id = f.Id.ToString(), .Name = f.Name, .Context = "Model", .RefId = f.Id})
+                Next
             Case "unused_views"
                 For Each v In _auditReport.UnusedViews
                     items.Add(New AuditGridItem With {.Id = v.Id.ToString(), .Name = v.Name, .Context = "Browser", .RefId = v.Id})
@@ -224,8 +228,8 @@ Partial Public Class HealthCheckWindow
             If String.IsNullOrWhiteSpace(testName) Then testName = "Custom Audit " & Date.Now.ToString("HH:mm")
 
             Dim toleranceMm As Double = 0.001
-            Double.TryParse(TxtTolerance.Text, toleranceMm)
-            Dim toleranceFt As Double = toleranceMm * 3.28084
+            If Not Double.TryParse(TxtTolerance.Text, toleranceMm) Then toleranceMm = 0.001
+            Dim toleranceFt As Double = toleranceMm / 304.8
 
             ' 2. Determine Type
             Dim selectedType = ClashDetective.ClashType.Hard
