@@ -150,18 +150,16 @@ Partial Public Class QCPanelPage
                 If Not intersects Then
                     ' No bounding box overlap exists anymore. The clash has been resolved.
                     If Not selected.IsResolved Then
-                        ' The status only changes on the transition. Later ticks with no overlap
-                        ' leave it untouched.
                         selected.IsResolved = True ' Triggers UI strikethrough and greying
-
-                        TxtCurrentStatus.Text = "RESOLVED"
-                        TxtCurrentStatus.Foreground = New Media.SolidColorBrush(Media.Color.FromRgb(46, 204, 113))
                     End If
+                    ' Set on every tick, so a resolved clash selected again shows as resolved.
+                    TxtCurrentStatus.Text = "RESOLVED"
+                    TxtCurrentStatus.Foreground = New Media.SolidColorBrush(Media.Color.FromRgb(46, 204, 113))
                 Else
                     ' The bounding boxes still overlap
                     If selected.IsResolved Then selected.IsResolved = False ' refired
 
-                    ' Unlike the resolved branch, this runs on every tick while the boxes overlap.
+                    ' Like the resolved branch, this runs on every tick while the boxes overlap.
                     TxtCurrentStatus.Text = "CLASHING"
                     TxtCurrentStatus.Foreground = New Media.SolidColorBrush(Media.Color.FromRgb(231, 76, 60))
                 End If

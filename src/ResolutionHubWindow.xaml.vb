@@ -67,6 +67,7 @@ Public Class ResolutionHubWindow
         _liveCheckTimer = New DispatcherTimer()
         _liveCheckTimer.Interval = TimeSpan.FromSeconds(1)
         AddHandler _liveCheckTimer.Tick, AddressOf LiveCheck_Tick
+        AddHandler Closed, Sub(s, ev) _liveCheckTimer.Stop()
         _liveCheckTimer.Start()
     End Sub
 
@@ -128,11 +129,12 @@ Public Class ResolutionHubWindow
                 TxtCurrentStatus.Foreground = New SolidColorBrush(System.Windows.Media.Color.FromRgb(255, 68, 68)) ' Red
             Else
                 ' The counter rises only on the change to resolved, not on every tick. A pair that
-                ' clashes again and is cleared again adds another one.
+                ' clashes again and is cleared again adds another one. The label is set on every
+                ' tick, so a resolved pair selected again shows as resolved.
+                TxtCurrentStatus.Text = "✅ RESOLVED"
+                TxtCurrentStatus.Foreground = New SolidColorBrush(System.Windows.Media.Color.FromRgb(76, 199, 90)) ' Green
                 If Not selectedVm.IsResolved Then
                     selectedVm.IsResolved = True
-                    TxtCurrentStatus.Text = "✅ RESOLVED"
-                    TxtCurrentStatus.Foreground = New SolidColorBrush(System.Windows.Media.Color.FromRgb(76, 199, 90)) ' Green
                     ' Resolution count update
                     Dim resCount As Integer = Integer.Parse(TxtResolvedCount.Text)
                     TxtResolvedCount.Text = (resCount + 1).ToString()
