@@ -198,6 +198,8 @@ Partial Public Class HealthCheckWindow
                     bi.Freeze()
                     ImgClashPreview.Source = bi
                 End Using
+                ' The image is fully loaded, so the temporary file can go.
+                File.Delete(finalPath)
             End If
         Catch ex As Exception
             ' Errors replace the diagnosis text shown just before this call.
@@ -573,7 +575,7 @@ Partial Public Class HealthCheckWindow
 
                     ' Fields are not quoted, so commas in names become spaces to keep the column
                     ' count fixed.
-                    sb.AppendLine($"{res.ResultId},{eA_Name.Replace(",", " ")},{eB_Name.Replace(",", " ")},{res.Distance:F2},Level 1,{res.Status}")
+                    sb.AppendLine($"{res.ResultId},{eA_Name.Replace(",", " ")},{eB_Name.Replace(",", " ")},{res.Distance.ToString("F2", Globalization.CultureInfo.InvariantCulture)},Level 1,{res.Status}")
                 Next
 
                 File.WriteAllText(sfd.FileName, sb.ToString())

@@ -39,17 +39,16 @@ Partial Public Class HealthCheckWindow
                     Dim catA = "" : Dim catB = ""
 
                     ' Any failure here keeps the defaults for whatever was not yet assigned. An
-                    ' element whose Category is Nothing already has its name set, but its category
-                    ' stays "".
+                    ' element whose Category is Nothing keeps an empty category.
                     Try
                         Dim elA = _doc.GetElement(res.ElementA_Id)
                         If elA IsNot Nothing Then
-                            nameA = elA.Name : catA = elA.Category.Name
+                            nameA = elA.Name : catA = elA.Category?.Name
                         End If
 
                         Dim elB = _doc.GetElement(res.ElementB_Id)
                         If elB IsNot Nothing Then
-                            nameB = elB.Name : catB = elB.Category.Name
+                            nameB = elB.Name : catB = elB.Category?.Name
                         End If
                     Catch
                     End Try

@@ -108,9 +108,8 @@ Partial Public Class HealthCheckWindow
                              Dim targetId As String = If(_doc.IsWorkshared, If(AuthService.ProjectRTIsDict IsNot Nothing AndAlso AuthService.ProjectRTIsDict.ContainsKey(s), AuthService.ProjectRTIsDict(s), ""), $"{code}_{name}".Replace(" ", "_"))
 
                              ' For workshared models a project matches on code plus either id or
-                             ' secret code. For other models the If yields True, so any project
-                             ' with the same code matches and the id test has no effect.
-                             Dim ci = AuthService.ProjectsApi?.FirstOrDefault(Function(x) x.Code = code AndAlso (x.Id = targetId OrElse If(_doc.IsWorkshared, x.SecretCode = s, True)))
+                             ' secret code. For other models it matches on code and id.
+                             Dim ci = AuthService.ProjectsApi?.FirstOrDefault(Function(x) x.Code = code AndAlso (x.Id = targetId OrElse If(_doc.IsWorkshared, x.SecretCode = s, False)))
                              If ci Is Nothing Then
                                  ' Fallback that matches on project code alone and takes the first
                                  ' such project.
