@@ -43,8 +43,9 @@ Partial Public Class PromoWindow
                 ' The fixed file name means each load overwrites the previous copy.
                 Dim tempFile As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "albevex_promo_direct.html")
 
-                ' Inject meta tag to force Edge (IE=edge) rendering
-                Dim directHtml As String = "<!DOCTYPE html><html><head><meta http-equiv='X-UA-Compatible' content='IE=edge'/></head><body style='margin:0;padding:0;overflow:hidden;'>" & result & "</body></html>"
+                ' Inject meta tag to force Edge (IE=edge) rendering; the mark of the web keeps the
+                ' local copy in the Internet zone, where the remote page itself would run
+                Dim directHtml As String = "<!DOCTYPE html>" & vbCrLf & "<!-- saved from url=(0014)about:internet -->" & vbCrLf & "<html><head><meta http-equiv='X-UA-Compatible' content='IE=edge'/></head><body style='margin:0;padding:0;overflow:hidden;'>" & result & "</body></html>"
 
                 ' Loading the wrapped local copy rather than the remote page makes the injected
                 ' meta tag and body style apply.
