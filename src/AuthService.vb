@@ -9,7 +9,7 @@ Public Class AuthService
     Public Shared Property ProjectsApi As List(Of ProjectData)
 
     ''' <summary>Maps each project's secret code to its id, from ProjectsApi.</summary>
-    Public Shared ReadOnly Property ProjectRTIsDict As Dictionary(Of String, String)
+    Public Shared ReadOnly Property ProjectIdsBySecretCode As Dictionary(Of String, String)
         Get
             If ProjectsApi Is Nothing Then Return Nothing
             Dim map As New Dictionary(Of String, String)

@@ -40,8 +40,8 @@ Partial Public Class HealthCheckWindow
             End If
 
             LogToUi("Dashboard Loaded " & DateTime.Now.ToString(), False)
-        Dim circuitStatus As String = Logger.TestAccess()
-        LogToUi(circuitStatus, False)
+        Dim logAccessStatus As String = Logger.TestAccess()
+        LogToUi(logAccessStatus, False)
 
         ' Hydrate backend projects for the selected seat/domain/franchise context.
         Await PopulateProjectsApi()
@@ -96,30 +96,30 @@ Partial Public Class HealthCheckWindow
                              Dim info = _doc.ProjectInformation
                              Dim code As String = info.ProjectNumber
                              Dim name As String = info.Name
-                             ' s is the current project's secret code for workshared models and
+                             ' secretCode is the current project's secret code for workshared models and
                              ' the "Client_Id" parameter otherwise. It is Nothing when that
                              ' parameter is absent.
-                             Dim s As String = If(_doc.IsWorkshared, _currentProjectSecretCode, info.GetParameters("Client_Id").FirstOrDefault()?.AsString())
+                             Dim secretCode As String = If(_doc.IsWorkshared, _currentProjectSecretCode, info.GetParameters("Client_Id").FirstOrDefault()?.AsString())
                              ' Workshared models look the project up by secret code in
-                             ' AuthService.ProjectRTIsDict, falling back to "" when there is no
+                             ' AuthService.ProjectIdsBySecretCode, falling back to "" when there is no
                              ' entry. Other models build the id from number and name with spaces
                              ' turned into underscores, e.g. code "P12" and name "Main Hall" give
                              ' "P12_Main_Hall".
-                             Dim targetId As String = If(_doc.IsWorkshared, If(AuthService.ProjectRTIsDict IsNot Nothing AndAlso AuthService.ProjectRTIsDict.ContainsKey(s), AuthService.ProjectRTIsDict(s), ""), $"{code}_{name}".Replace(" ", "_"))
+                             Dim targetId As String = If(_doc.IsWorkshared, If(AuthService.ProjectIdsBySecretCode IsNot Nothing AndAlso AuthService.ProjectIdsBySecretCode.ContainsKey(secretCode), AuthService.ProjectIdsBySecretCode(secretCode), ""), $"{code}_{name}".Replace(" ", "_"))
 
                              ' For workshared models a project matches on code plus either id or
                              ' secret code. For other models it matches on code and id.
-                             Dim ci = AuthService.ProjectsApi?.FirstOrDefault(Function(x) x.Code = code AndAlso (x.Id = targetId OrElse If(_doc.IsWorkshared, x.SecretCode = s, False)))
-                             If ci Is Nothing Then
+                             Dim matchedProject = AuthService.ProjectsApi?.FirstOrDefault(Function(x) x.Code = code AndAlso (x.Id = targetId OrElse If(_doc.IsWorkshared, x.SecretCode = secretCode, False)))
+                             If matchedProject Is Nothing Then
                                  ' Fallback that matches on project code alone and takes the first
                                  ' such project.
-                                 ci = AuthService.ProjectsApi?.FirstOrDefault(Function(x) x.Code = code)
+                                 matchedProject = AuthService.ProjectsApi?.FirstOrDefault(Function(x) x.Code = code)
                              End If
 
                              ' The firm stays "Guest" when no project matches or the matched name
                              ' is empty.
-                             If ci IsNot Nothing AndAlso Not String.IsNullOrEmpty(ci.Name) Then
-                                 firm = ci.Name
+                             If matchedProject IsNot Nothing AndAlso Not String.IsNullOrEmpty(matchedProject.Name) Then
+                                 firm = matchedProject.Name
                              End If
                          End If
 
