@@ -68,7 +68,7 @@ Public Class AuditLogic
             If v.ViewType = ViewType.Legend OrElse v.ViewType = ViewType.DrawingSheet Then Continue For
             Dim onSheet As ElementId = Nothing
             Try
-                Dim sp As Parameter = v.get_Parameter(CType(-1006601, BuiltInParameter))
+                Dim sp As Parameter = v.get_Parameter(BuiltInParameter.VIEWER_SHEET_NUMBER)
                 ' A view counts as placed only when this parameter holds a non-empty value other
                 ' than "---". A failed read leaves the view counted as unused.
                 If sp IsNot Nothing AndAlso sp.AsString() <> "---" AndAlso Not String.IsNullOrEmpty(sp.AsString()) Then

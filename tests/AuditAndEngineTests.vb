@@ -4,7 +4,7 @@ Imports RenraLia.ClashDetective
 Public Class AuditAndEngineTests
     Private Shared Function PlanView(doc As Document, name As String, sheet As String, template As Boolean) As View
         Dim v = doc.Add(New View(name))
-        If sheet IsNot Nothing Then v.Parameters.Add(New Parameter(BuiltInParameter.VIEW_SHEET_NUMBER, sheet))
+        If sheet IsNot Nothing Then v.Parameters.Add(New Parameter(BuiltInParameter.VIEWER_SHEET_NUMBER, sheet))
         If template Then v.ViewTemplateId = New ElementId(1)
         Return v
     End Function

@@ -31,7 +31,7 @@ Namespace Autodesk.Revit.DB
     ''' <summary>Parameters read by id. The stand-in knows only the sheet a view is placed on.</summary>
     Public Enum BuiltInParameter
         INVALID = -1
-        VIEW_SHEET_NUMBER = -1006601
+        VIEWER_SHEET_NUMBER = -1006601
     End Enum
 
     Public Enum ViewType
