@@ -63,7 +63,7 @@ Public Class Command
                 Return Result.Succeeded
             End If
 
-            ' SMART_GUARD: Initialize and show the window
+            ' Initialize and show the window
             _instance = New HealthCheckWindow(doc)
 
             ' Clearing the shared field on close lets the next run create a fresh window. The

@@ -8,7 +8,6 @@ Imports System.Threading
 Imports System.Windows.Threading
 
 Partial Public Class HealthCheckWindow
-    Inherits System.Windows.Window
 
 
     Private Sub ListResults_SelectionChanged(sender As Object, e As System.Windows.Controls.SelectionChangedEventArgs)
@@ -57,7 +56,7 @@ Partial Public Class HealthCheckWindow
             End If
         End If
 
-        ' 2. SET SELECTION FIRST (Earlier phase in transition)
+        ' 2. Set the selection first
         Dim ids = New List(Of ElementId) From {clash.ElementA_Id, clash.ElementB_Id}
         uiDoc.Selection.SetElementIds(ids)
 
@@ -296,7 +295,7 @@ Partial Public Class HealthCheckWindow
 
     ' --- CLASH FOCUS BUTTON HANDLERS ---
     Private Sub BtnShowElementA_Click(sender As Object, e As RoutedEventArgs)
-        ' Phase 1: Zoom Element A (selected)
+        ' Zoom to Element A and select it
         If _selectedClash Is Nothing Then
             ShowNotification("No Selection", "Please select a clash first.", "warning")
             Return
@@ -317,7 +316,7 @@ Partial Public Class HealthCheckWindow
     End Sub
 
     Private Sub BtnShowElementB_Click(sender As Object, e As RoutedEventArgs)
-        ' Phase 2: Zoom Element B (selected)
+        ' Zoom to Element B and select it
         If _selectedClash Is Nothing Then
             ShowNotification("No Selection", "Please select a clash first.", "warning")
             Return
@@ -336,7 +335,7 @@ Partial Public Class HealthCheckWindow
     End Sub
 
     Private Sub BtnIsolateClash_Click(sender As Object, e As RoutedEventArgs)
-        ' Phase 3: Isolate both elements (temporary)
+        ' Isolate both elements (temporary)
         If _selectedClash Is Nothing Then
             ShowNotification("No Selection", "Please select a clash first.", "warning")
             Return
@@ -400,7 +399,7 @@ Partial Public Class HealthCheckWindow
 
                 ShowNotification("Exporting", "Walking through clashes for visual evidence... Please wait.", "info")
 
-                ' --- THE  PLAYBACK ENGINE  ---
+                ' --- Walk through the clashes ---
                 Dim originalIndex = ListResults.SelectedIndex
 
                 For i As Integer = 0 To clashResults.Count - 1

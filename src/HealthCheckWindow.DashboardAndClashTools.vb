@@ -4,8 +4,6 @@ Imports Autodesk.Revit.DB
 Imports Autodesk.Revit.UI
 
 Partial Public Class HealthCheckWindow
-    Inherits System.Windows.Window
-
 
 #Region "Logging Helper"
     ''' <summary>
@@ -40,10 +38,6 @@ Partial Public Class HealthCheckWindow
         If rtb IsNot Nothing Then rtb.Document.Blocks.Clear()
     End Sub
 #End Region
-
-    ' State Variables
-
-    ' Isolation Resources
 
     ' === UPDATE DASHBOARD ===
     Private Sub UpdateDashboard()
@@ -191,8 +185,6 @@ Partial Public Class HealthCheckWindow
         QCPanelPage.Instance.InitializeSession(_doc, _currentResults, _isolationHandler, _isolationEvent)
 
         Try
-            Dim panelId = New Autodesk.Revit.UI.DockablePaneId(New System.Guid("D7D5D1D3-1D2D-4D5D-8D7D-9D0D1D2D3D4D"))
-            Dim pane As Autodesk.Revit.UI.DockablePane = Nothing
             ShowNotification("Engineer Mode", "Resolution Hub Logic Loaded to Side Panel. Open the panel to view.", "success")
         Catch ex As Exception
         End Try

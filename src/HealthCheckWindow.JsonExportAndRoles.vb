@@ -12,7 +12,6 @@ Imports System.Windows.Controls.Primitives
 Imports RenraLia.ClashDetective
 
 Partial Public Class HealthCheckWindow
-    Inherits Window
 
 
 #Region "Export Functionality"

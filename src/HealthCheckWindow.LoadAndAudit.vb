@@ -12,9 +12,6 @@ Imports RenraLia.ClashDetective
 
 
 Partial Public Class HealthCheckWindow
-    Inherits System.Windows.Window
-
-    ' ─── UI Controls ──────────────────────────────────────────────────────────
 
     ' ─── Audit Grid Rows ──────────────────────────────────────────────────────
     Public Class AuditGridItem
@@ -43,7 +40,7 @@ Partial Public Class HealthCheckWindow
         Dim logAccessStatus As String = Logger.TestAccess()
         LogToUi(logAccessStatus, False)
 
-        ' Hydrate backend projects for the selected seat/domain/franchise context.
+        ' Load the backend projects the user can reach.
         Await PopulateProjectsApi()
         ' Runs only once the project list has loaded. An exception there skips this step and every
         ' step below.
@@ -59,7 +56,7 @@ Partial Public Class HealthCheckWindow
 
     ' ─── BtnRun_Click ─────────────────────────────────────────────────────────
     ''' <summary>
-    ''' Runs the Full Audit of the model. Now with Tier Gating.
+    ''' Runs the Full Audit of the model once the role and usage gate allows it.
     ''' </summary>
     Private Async Sub BtnRun_Click(sender As Object, e As RoutedEventArgs)
         ' The gate runs before any UI change, so a refused run leaves the button label and tabs as

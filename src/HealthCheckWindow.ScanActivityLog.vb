@@ -5,7 +5,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Media.Effects
 
 Partial Public Class HealthCheckWindow
-    Inherits Window
 
     Partial Friend NotInheritable Class ClashScanActivity
 

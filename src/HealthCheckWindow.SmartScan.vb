@@ -12,7 +12,6 @@ Imports Newtonsoft.Json
 
 
 Partial Public Class HealthCheckWindow
-    Inherits System.Windows.Window
 
     ' --- SMART ENGINE: PROXIMITY SCAN ---
     Private Async Sub BtnSmartScan_Click(sender As Object, e As RoutedEventArgs)

@@ -10,7 +10,6 @@ Imports System.Windows.Threading
 Imports RenraLia.ClashDetective
 
 Partial Public Class HealthCheckWindow
-    Inherits Window
 
     ' =========================================================================
     ' SYNC (Auto Sync Logic - Combined with Isolate Logic)

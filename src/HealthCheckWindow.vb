@@ -16,11 +16,10 @@ Imports System.Windows.Interop
 Imports Microsoft.Win32
 
 Partial Public Class HealthCheckWindow
-    Inherits Window
 
 #Region "Project Logic"
 
-    ' 10. Populate Projects (API Only)
+    ' Populate Projects (API Only)
     Private Async Function PopulateProjectsApi() As Task
         Dim api = New ApiClient()
         If AuthManager.CurrentUser IsNot Nothing Then
@@ -164,7 +163,7 @@ Partial Public Class HealthCheckWindow
 
 #Region "History Syncing"
 
-    ' 11. Log Scan Activity to Cloud
+    ' Log Scan Activity to Cloud
     Private Async Function LogActivityToCloud() As Task
         Try
             Dim api As New ApiClient()

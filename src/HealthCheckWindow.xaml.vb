@@ -115,7 +115,7 @@ Partial Public Class HealthCheckWindow
         End Try
     End Sub
 
-    ' --- PROMO DEMO (STAGED) ---
+    ' --- PROMO ---
     Private Sub LaunchPromo()
         Dim promo As New PromoWindow()
         promo.Owner = Me

@@ -11,7 +11,7 @@ Partial Public Class PromoWindow
 
     Private Sub BtnClose_Click(sender As Object, e As RoutedEventArgs)
         If ChkDontShow.IsChecked = True Then
-            ' For V1 SaaS, we just close.
+            ' The choice is not stored; the window just closes.
         End If
         Me.Close()
     End Sub

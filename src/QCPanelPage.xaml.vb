@@ -36,7 +36,7 @@ Partial Public Class QCPanelPage
         data.InitialState.TabBehind = DockablePanes.BuiltInDockablePanes.ProjectBrowser
     End Sub
 
-    ' PUBLIC METHOD: Called by AnalyzerCommand
+    ' Called by the QC Suite window's Resolution Hub button
     Public Sub InitializeSession(doc As Document, results As List(Of ClashResult), handler As ClashIsolationHandler, evt As ExternalEvent)
         _doc = doc
         _currentResults = results
@@ -87,13 +87,11 @@ Partial Public Class QCPanelPage
 
     Private Sub BtnClose_Click(sender As Object, e As RoutedEventArgs)
         Try
-            Dim paneId As New DockablePaneId(New Guid("D7D5D1D3-1D2D-4D5D-8D7D-9D0D1D2D3D4D"))
-
             TxtEmptyState.Visibility = System.Windows.Visibility.Visible
             ' The timer keeps running, but every tick returns early while nothing is selected.
             ListClashes.ItemsSource = Nothing
 
-            ' Instruct the user to use the native 'X' since we cannot call uiApp.HideDockablePane(paneId) from within the page
+            ' Instruct the user to use the native 'X' since the page cannot hide its own pane
             MessageBox.Show("Panel session closed. You can hide this panel using the 'X' on the dock tab or the ribbon button.", "Resolution Hub")
         Catch ex As Exception
             ' Fail silently for UI toggle requests to preserve state

@@ -4,7 +4,7 @@ Imports System.Threading.Tasks
 
 Public Class WebIntegration
 
-    ' 1. DATA PAYLOAD STRUCTURE
+    ' DATA PAYLOAD STRUCTURE
     Public Class AuditPayload
         Public Property UserName As String
         Public Property LicenseType As String
@@ -14,11 +14,11 @@ Public Class WebIntegration
         ''' the JSON.
         ''' </summary>
         Public Property AuditReport As AuditLogic.AuditReport
-        ' Placeholder for Clash results to be integrated in Phase 2
+        ' Clash results
         Public Property ClashResults As List(Of Object)
     End Class
 
-    ' 2. POST AUDIT DATA (Future functional implementation placeholder)
+    ' POST AUDIT DATA (simulated: nothing is sent)
     Public Shared Async Function PostAuditData(payload As AuditPayload) As Task(Of Boolean)
         Try
             ' Serialize the payload to JSON

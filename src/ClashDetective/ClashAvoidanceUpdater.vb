@@ -176,7 +176,7 @@ Public Class ClashAvoidanceUpdater
                         Dim lc2 = TryCast(h.Location, LocationCurve)
                         
                         If lc1 IsNot Nothing AndAlso lc2 IsNot Nothing Then
-                            ' NEW STRICT CHECK: Do they CROSS?
+                            ' Do they CROSS?
                             Dim res As New IntersectionResultArray()
                             Dim setComp As SetComparisonResult = lc1.Curve.Intersect(lc2.Curve, res) 
                             
@@ -301,7 +301,7 @@ Public Class ClashAvoidanceUpdater
         UpdaterRegistry.AddTrigger(up.GetUpdaterId(), catFilter, Element.GetChangeTypeElementAddition())
         ' GetChangeTypeAny already covers geometry changes and additions, so Execute fires on any
         ' change in these categories, including parameter-only edits.
-        UpdaterRegistry.AddTrigger(up.GetUpdaterId(), catFilter, Element.GetChangeTypeAny()) ' Or Any
+        UpdaterRegistry.AddTrigger(up.GetUpdaterId(), catFilter, Element.GetChangeTypeAny())
     End Sub
     
     Public Shared Sub Unregister(app As UIControlledApplication)
