@@ -35,7 +35,7 @@ Partial Public Class HealthCheckWindow
         Dim inputCode As String = ""
         If txt IsNot Nothing Then inputCode = txt.Text
         ' A null secret code becomes an empty string, so the comparison below never sees Nothing.
-        Dim projectCode As String = If(selectedProject.SecretCode, "").ToString().Trim()
+        Dim projectCode As String = If(selectedProject.SecretCode, "").Trim()
         ' The input must be non-blank and match exactly after trimming, with case significant. An
         ' empty project code can therefore never be matched.
         If String.IsNullOrWhiteSpace(inputCode) OrElse inputCode.Trim() <> projectCode Then
